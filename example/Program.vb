@@ -1,5 +1,5 @@
 ' Prints the parts of each IBAN given on the command line, read with the definitions shipped beside this program.
-Module Program
+Public Module Program
 	Sub Main(ByVal args() As String)
 		IBANDefinitions.ReadDefinitions(IO.Path.Combine(AppContext.BaseDirectory, "IBANDefinitions.xml"))
 

@@ -113,4 +113,19 @@ Public Class IBANFuncsCoreTests
 		Assert.Equal("GB29NWBK60161331926819", account.ToString())
 	End Sub
 
+	<Fact>
+	Public Sub ExamplePrintsPartsOrRefusal()
+		Dim output As New IO.StringWriter
+		Dim console As IO.TextWriter = System.Console.Out
+		System.Console.SetOut(output)
+		Try
+			Example.Program.Main({"IT60X0542811101000000123456", "DE00370400440532013000"})
+		Finally
+			System.Console.SetOut(console)
+		End Try
+
+		Assert.Equal("IT60X0542811101000000123456: country IT, check digits 60, bank code X05428, branch code 11101, account number 000000123456" & vbLf &
+			"DE00370400440532013000: Incorrect check digits" & vbLf, output.ToString().Replace(vbCr, ""))
+	End Sub
+
 End Class
