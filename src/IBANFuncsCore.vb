@@ -79,6 +79,8 @@ Public Class IBANDefinitions
 	Public Shared Sub ReadDefinitions(ByVal XMLParameters As String)
 		Try
 			_Countries = New Hashtable
+			_MinLength = 9999
+			_MaxLength = 0
 
 			Dim i As Integer
 
@@ -108,8 +110,6 @@ Public Class IBANDefinitions
 					Throw New Exception("Country " & cntry.CountryCode & " has invalid lengths")
 				End If
 
-				' The minimum and maximum are not reset on each call, so they keep values from
-				' earlier loads.
 				If cntry.IBANLength < _MinLength Then _MinLength = cntry.IBANLength
 				If cntry.IBANLength > _MaxLength Then _MaxLength = cntry.IBANLength
 
@@ -484,21 +484,20 @@ Public Class IBANAnalyzer
 	Public Shared Sub ValidateContents(ByVal bankCode As String, ByVal branchCode As String, ByVal accountNumber As String, ByVal Country As IBANCountryDef)
 		If (Country.BankCodeLength > 0) Then
 			If Not Country.BankCodeAlpha Then
-				' This is the Visual Basic IsNumeric, which accepts any string it can parse as a
-				' number, not only digit strings.
-				If Not IsNumeric(bankCode) Then Throw New XIBANNotNumericException("Bank code is not numeric")
+				' A part that allows no letters must hold the digits 0 to 9 alone, and at least one.
+				If bankCode = "" OrElse bankCode Like "*[!0-9]*" Then Throw New XIBANNotNumericException("Bank code is not numeric")
 			End If
 		End If
 
 		If (Country.BranchCodeLength > 0) Then
 			If Not Country.BranchCodeAlpha Then
-				If Not IsNumeric(branchCode) Then Throw New XIBANNotNumericException("Branch code is not numeric")
+				If branchCode = "" OrElse branchCode Like "*[!0-9]*" Then Throw New XIBANNotNumericException("Branch code is not numeric")
 			End If
 		End If
 
 		If (Country.AccountNumberLength > 0) Then
 			If Not Country.AccountNumberAlpha Then
-				If Not IsNumeric(accountNumber) Then Throw New XIBANNotNumericException("Account number is not numeric")
+				If accountNumber = "" OrElse accountNumber Like "*[!0-9]*" Then Throw New XIBANNotNumericException("Account number is not numeric")
 			End If
 		End If
 

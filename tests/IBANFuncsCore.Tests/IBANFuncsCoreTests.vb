@@ -53,6 +53,16 @@ Public Class IBANFuncsCoreTests
 	End Sub
 
 	<Fact>
+	Public Sub ReloadForgetsEarlierLengthBounds()
+		LoadShipped()
+		LoadCountries("DE,22,8", "BE,16,2")
+
+		Assert.Equal(2, IBANDefinitions.GetNumberCountries())
+		Assert.Equal(16, IBANDefinitions.MinIBANLength)
+		Assert.Equal(22, IBANDefinitions.MaxIBANLength)
+	End Sub
+
+	<Fact>
 	Public Sub AnalyzesGoodIBAN()
 		LoadShipped()
 
@@ -67,7 +77,7 @@ Public Class IBANFuncsCoreTests
 	<InlineData("FR1420041010050500013M026061", GetType(XIBANInvalidStringException), "IBAN string too long")>
 	<InlineData("XX89370400440532013000", GetType(XIBANInvalidCountryCodeException), "Invalid country code XX")>
 	<InlineData("DE8937040044053201300", GetType(XIBANInvalidStringException), "Incorrect length for country DE")>
-	<InlineData("DE89370A00440532013000", GetType(XIBANNotNumericException), "Bank code is not numeric")>
+	<InlineData("DE533704E0440532013000", GetType(XIBANNotNumericException), "Bank code is not numeric")>
 	<InlineData("GB29NWB160161331926819", GetType(XIBANNumericCharacterException), "Expected alphanumeric character, found numeric at position 8")>
 	<InlineData("DE00370400440532013000", GetType(XIBANIncorrectCheckDigitsException), "Incorrect check digits")>
 	Public Sub AnalyzeRefusesBadIBAN(iban As String, refusal As Type, message As String)
@@ -79,8 +89,9 @@ Public Class IBANFuncsCoreTests
 	End Sub
 
 	<Theory>
-	<InlineData("ES", "2100", "041X", "450200051332", "Branch code is not numeric")>
-	<InlineData("ES", "2100", "0418", "4502000513-2", "Account number is not numeric")>
+	<InlineData("DE", "+3704004", "", "0532013000", "Bank code is not numeric")>
+	<InlineData("ES", "2100", "", "450200051332", "Branch code is not numeric")>
+	<InlineData("ES", "2100", "0418", "4502000513E2", "Account number is not numeric")>
 	Public Sub ValidateContentsRefusesNonDigits(country As String, bank As String, branch As String, account As String, message As String)
 		LoadShipped()
 		Dim cntry As IBANCountryDef = IBANDefinitions.FindCountryByCode(country)
