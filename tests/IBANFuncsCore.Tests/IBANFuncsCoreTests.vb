@@ -7,7 +7,7 @@ Public Class IBANFuncsCoreTests
 		IBANDefinitions.ReadDefinitions(IO.Path.Combine(AppContext.BaseDirectory, "IBANDefinitions.xml"))
 	End Sub
 
-	' Loads a definitions file made of the given countries, each with only a numeric bank code and a 10-digit account number.
+	' Loads a definitions file of the given countries, each "code,IBAN length,bank code length", with no branch code and a 10-digit account number.
 	Private Shared Sub LoadCountries(ParamArray countries() As String)
 		Dim path As String = IO.Path.GetTempFileName()
 		Try
