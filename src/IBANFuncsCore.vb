@@ -90,11 +90,15 @@ Public Class IBANDefinitions
 			reader.XmlResolver = Nothing
 			reader.WhitespaceHandling = System.Xml.WhitespaceHandling.None
 
-			reader.MoveToContent()
-			reader.Read()
+			Try
+				reader.MoveToContent()
+				reader.Read()
 
-			xmlParams = New System.Xml.XmlDocument
-			xmlParams.Load(reader)
+				xmlParams = New System.Xml.XmlDocument
+				xmlParams.Load(reader)
+			Finally
+				reader.Close()
+			End Try
 
 			Dim x As System.Xml.XmlElement
 			x = xmlParams.DocumentElement.Item("Country")
@@ -473,8 +477,7 @@ Public Class IBANAnalyzer
 
 		ValidateContents(bank, branch, acct, cntry)
 
-		' The check digits are verified by rebuilding the whole IBAN and comparing strings, so any
-		' other difference, such as lowercase letters, also fails here.
+		' The check digits are verified by rebuilding the whole IBAN and comparing strings.
 		If IBANAlgorithm.CreateIBAN(str, bank, branch, acct) <> IBANStr Then Throw New XIBANIncorrectCheckDigitsException("Incorrect check digits")
 
 		Return New IBANContents(str, chkd, bank, branch, acct)
@@ -500,6 +503,9 @@ Public Class IBANAnalyzer
 				If accountNumber = "" OrElse accountNumber Like "*[!0-9]*" Then Throw New XIBANNotNumericException("Account number is not numeric")
 			End If
 		End If
+
+		' Each part must have the country's length, so the IBAN does and the positions below lie in it.
+		If Len(bankCode) <> Country.BankCodeLength OrElse Len(branchCode) <> Country.BranchCodeLength OrElse Len(accountNumber) <> Country.AccountNumberLength Then Throw New XIBANInvalidStringException("Incorrect length for country " & Country.CountryCode)
 
 		Dim chkStr As String
 		' "XXXX" stands in for the country code and check digits, so CharPositions are 1-based
@@ -531,8 +537,8 @@ Public Class IBANAlgorithm
 			If (IsNumeric(str.Substring(i, 1))) Then
 				ibanstr += str.Substring(i, 1)
 			Else
-				' Uppercase letters map from 10 to 35: A (code 65) becomes "10", Z becomes "35".
-				ibanstr += Convert.ToString(Asc(str.Substring(i, 1)) - 55).PadLeft(2, "0"c)
+				' Letters map from 10 to 35 in either case: A (code 65) becomes "10", Z becomes "35".
+				ibanstr += Convert.ToString(Asc(UCase(str.Substring(i, 1))) - 55).PadLeft(2, "0"c)
 			End If
 		Next
 

@@ -89,12 +89,12 @@ Public Class IBANFuncsCoreTests
 	End Sub
 
 	<Theory>
-	<InlineData("DE", "+3704004", "", "0532013000", "Bank code is not numeric")>
-	<InlineData("ES", "2100", "", "450200051332", "Branch code is not numeric")>
-	<InlineData("ES", "2100", "0418", "4502000513E2", "Account number is not numeric")>
-	Public Sub ValidateContentsRefusesNonDigits(country As String, bank As String, branch As String, account As String, message As String)
+	<InlineData("+210", "0418", "450200051332", "Bank code is not numeric")>
+	<InlineData("2100", "", "450200051332", "Branch code is not numeric")>
+	<InlineData("2100", "0418", "4502000513E2", "Account number is not numeric")>
+	Public Sub ValidateContentsRefusesNonDigits(bank As String, branch As String, account As String, message As String)
 		LoadShipped()
-		Dim cntry As IBANCountryDef = IBANDefinitions.FindCountryByCode(country)
+		Dim cntry As IBANCountryDef = IBANDefinitions.FindCountryByCode("ES")
 
 		IBANAnalyzer.ValidateContents("2100", "0418", "450200051332", cntry)
 		Dim ex As Exception = Assert.Throws(Of XIBANNotNumericException)(Sub() IBANAnalyzer.ValidateContents(bank, branch, account, cntry))
@@ -110,6 +110,8 @@ Public Class IBANFuncsCoreTests
 		Assert.Equal("GB29NWBK60161331926819", IBANCreator.CreateIBAN(New IBANContents("GB", "00", "NWBK", "601613", "31926819"), True))
 		Assert.Equal("DE533704E0440532013000", IBANCreator.CreateIBAN(New IBANContents("DE", "00", "3704E044", "", "0532013000"), False))
 		Assert.Throws(Of XIBANInvalidCountryCodeException)(Function() IBANCreator.CreateIBAN(New IBANContents("XX", "00", "3704", "", "0532013000"), True))
+		Dim ex As Exception = Assert.Throws(Of XIBANInvalidStringException)(Function() IBANCreator.CreateIBAN(New IBANContents("DE", "00", "3704004", "", "0532013000"), True))
+		Assert.Equal("Incorrect length for country DE", ex.Message)
 	End Sub
 
 	<Fact>
