@@ -82,8 +82,6 @@ Public Class IBANDefinitions
 			_MinLength = 9999
 			_MaxLength = 0
 
-			Dim i As Integer
-
 			Dim reader As System.Xml.XmlTextReader
 			Dim xmlParams As System.Xml.XmlDocument
 			reader = New System.Xml.XmlTextReader(XMLParameters)
@@ -102,8 +100,6 @@ Public Class IBANDefinitions
 
 			Dim x As System.Xml.XmlElement
 			x = xmlParams.DocumentElement.Item("Country")
-
-			i = 0
 
 			Do Until x Is Nothing
 				Dim cntry As IBANCountryDef = New IBANCountryDef(x)
