@@ -552,18 +552,18 @@ Public Class IBANAlgorithm
 	'calculates the MOD(97, 10) check digits of a number string
 	Private Shared Function MOD_97_10(ByVal s As String) As String
 		Dim current As String = s.Substring(0, 9)
-		Dim rows As String = s.Substring(current.Length)
+		Dim rest As String = s.Substring(current.Length)
 
 		Dim value As Integer = Convert.ToInt32(current)
 		Dim remainder As Integer = value Mod 97
 
-		While Not rows = ""
-			If (Len(rows) > 7) Then
-				current = Convert.ToString(remainder).PadLeft(2, "0"c) + rows.Substring(0, 7)
-				rows = rows.Substring(7)
+		While Not rest = ""
+			If (Len(rest) > 7) Then
+				current = Convert.ToString(remainder).PadLeft(2, "0"c) + rest.Substring(0, 7)
+				rest = rest.Substring(7)
 			Else
-				current = Convert.ToString(remainder).PadLeft(2, "0"c) + rows
-				rows = ""
+				current = Convert.ToString(remainder).PadLeft(2, "0"c) + rest
+				rest = ""
 			End If
 			value = Convert.ToInt32(current)
 			remainder = value Mod 97
