@@ -439,20 +439,20 @@ Public Class IBANAnalyzer
 		If IBANStr.Length > IBANDefinitions.MaxIBANLength Then Throw New XIBANInvalidStringException("IBAN string too long")
 		If IBANStr.Length < IBANDefinitions.MinIBANLength Then Throw New XIBANInvalidStringException("IBAN string too short")
 
-		Dim str As String = ""
+		Dim countryCode As String = ""
 		Dim chkd As String = ""
 		Dim bank As String = ""
 		Dim branch As String = ""
 		Dim acct As String = ""
 
 		'find country from the first two characters
-		str = IBANStr.Substring(0, 2)
-		Dim cntry As IBANCountryDef = IBANDefinitions.FindCountryByCode(str)
+		countryCode = IBANStr.Substring(0, 2)
+		Dim cntry As IBANCountryDef = IBANDefinitions.FindCountryByCode(countryCode)
 
-		If cntry Is Nothing Then Throw New XIBANInvalidCountryCodeException("Invalid country code " & str)
+		If cntry Is Nothing Then Throw New XIBANInvalidCountryCodeException("Invalid country code " & countryCode)
 		' After this check the Substring calls below stay in range, because ReadDefinitions makes
 		' the part lengths plus 4 equal IBANLength.
-		If (cntry.IBANLength <> IBANStr.Length) Then Throw New XIBANInvalidStringException("Incorrect length for country " & str)
+		If (cntry.IBANLength <> IBANStr.Length) Then Throw New XIBANInvalidStringException("Incorrect length for country " & countryCode)
 
 		chkd = IBANStr.Substring(2, 2)
 
@@ -474,9 +474,9 @@ Public Class IBANAnalyzer
 		ValidateContents(bank, branch, acct, cntry)
 
 		' The check digits are verified by rebuilding the whole IBAN and comparing strings.
-		If IBANAlgorithm.CreateIBAN(str, bank, branch, acct) <> IBANStr Then Throw New XIBANIncorrectCheckDigitsException("Incorrect check digits")
+		If IBANAlgorithm.CreateIBAN(countryCode, bank, branch, acct) <> IBANStr Then Throw New XIBANIncorrectCheckDigitsException("Incorrect check digits")
 
-		Return New IBANContents(str, chkd, bank, branch, acct)
+		Return New IBANContents(countryCode, chkd, bank, branch, acct)
 
 	End Function
 
